@@ -1,0 +1,130 @@
+Imports System.IO
+Imports ELROREX.CyroVan.API.Enums
+Imports ELROREX.CyroVan.API.Objects.Live
+Imports Speditions = ELROREX.CyroVan.API.Objects.Speditions
+
+''' <summary>The API through APIConnection, against the server stand-in as its peer.</summary>
+Public Class APIConnectionTests
+    Implements IDisposable
+
+    Private ReadOnly server As New CyroVanServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data.json"), 0)
+
+    Public Sub New()
+        server.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Stop()
+    End Sub
+
+    Friend Shared Function Fail() As Task(Of String)
+        Throw New InvalidOperationException("no one-time password expected")
+    End Function
+
+    Friend Async Function LoggedIn(key As String, Optional otp As String = Nothing) As Task(Of APIConnection)
+        Dim conn As New APIConnection(key, Function() Task.FromResult(otp), "127.0.0.1", server.Port)
+        Await conn.ConnectAsync()
+        Assert.Equal(LoginKeyAnswer.Successful, Await conn.Login())
+        Return conn
+    End Function
+
+    Friend Shared Async Function Within(Of T)(source As TaskCompletionSource(Of T)) As Task(Of T)
+        Assert.Same(source.Task, Await Task.WhenAny(source.Task, Task.Delay(5000)))
+        Return source.Task.Result
+    End Function
+
+    <Fact>
+    Public Async Function LoginAndUserDataAreReadIntoObjects() As Task
+        Dim conn = Await LoggedIn("key-anna")
+
+        Dim whoami = (Await conn.GetWhoAmI()).Result
+        Assert.Equal("anna", whoami.User.FormatName)
+        Assert.True(whoami.Rights.HasRight("tourcheck.view"))
+        Assert.False(whoami.Spedition.IsRealEco)
+        Dim active = Await conn.GetActiveUserTasks()
+        Assert.Equal(GenericState.Successful, active.State)
+        Assert.Equal(TaskState.Paused, active.Result.ActTask.State)
+        Assert.Equal("Deutschland", active.Result.ActTask.DestCity.Country.Name)
+        Assert.Equal("#1'236", active.Result.ActTask.VisibleID)
+        Dim convoy = New DriverInfo((Await conn.GetFullConvInfo()).Result)
+        Assert.Equal(ConvoyInfoDriveState.KeinAuftrag, convoy.State)
+        Assert.Equal(0.5, convoy.SCS_DamageFreight)
+    End Function
+
+    <Fact>
+    Public Async Function LoginRefusesWrongKeysAndPasswordsAndASecondLogin() As Task
+        Dim wrong As New APIConnection("no-such-key", AddressOf Fail, "127.0.0.1", server.Port)
+        Await wrong.ConnectAsync()
+        Assert.Equal(LoginKeyAnswer.WrongKey, Await wrong.Login())
+
+        Dim badOtp As New APIConnection("key-ben", Function() Task.FromResult("000000"), "127.0.0.1", server.Port)
+        Await badOtp.ConnectAsync()
+        Assert.Equal(LoginKeyAnswer.WrongOneTimePassword, Await badOtp.Login())
+        Dim ben = Await LoggedIn("key-ben", "123456")
+        Assert.Equal("ben", (Await ben.GetWhoAmI()).Result.User.UserName)
+
+        Dim second As New APIConnection("key-ben", Function() Task.FromResult("123456"), "127.0.0.1", server.Port)
+        Await second.ConnectAsync()
+        Assert.Equal(LoginKeyAnswer.KeyIsCurrentlyActive, Await second.Login())
+    End Function
+
+    <Fact>
+    Public Async Function PushedEventsAreRaisedWithTheirValues() As Task
+        Dim conn = Await LoggedIn("key-anna")
+        Dim ferry As New TaskCompletionSource(Of String)
+        Dim kicked As New TaskCompletionSource(Of String)
+        AddHandler conn.FerryUsed, Sub(from, [to], value, currency, company) ferry.TrySetResult($"{from}>{[to]} {value} {currency} {company}")
+        AddHandler conn.KickedFromServer, Sub(reason) kicked.TrySetResult(reason)
+
+        Assert.StartsWith("ferry sent to 1", server.Command("ferry anna Calais Dover 300 EUR P&O Ferries"))
+        Assert.Equal("Calais>Dover 300 EUR P&O Ferries", Await Within(ferry))
+        server.Command("kick anna Wartungsarbeiten am Server")
+        Assert.Equal("Wartungsarbeiten am Server", Await Within(kicked))
+    End Function
+
+    <Fact>
+    Public Async Function ConnectionLostThenReconnecting() As Task
+        Dim conn = Await LoggedIn("key-anna")
+        Dim states As New List(Of ConnectionState)
+        Dim reconnecting As New TaskCompletionSource(Of Boolean)
+        AddHandler conn.ConnectionStatusChanged, Sub(state)
+                                                     SyncLock states
+                                                         states.Add(state)
+                                                     End SyncLock
+                                                     If state = ConnectionState.Reconnecting Then reconnecting.TrySetResult(True)
+                                                 End Sub
+        server.Stop()
+        Await Within(reconnecting)
+        Assert.Equal({ConnectionState.ConnectionLost, ConnectionState.Reconnecting}, states.Take(2).ToArray)
+        Await conn.ExitConnectionAsync()
+    End Function
+
+    <Fact>
+    Public Sub DriverInfoAppliesChangedParts()
+        Dim info As New DriverInfo(New ConvoyInfo With {.Values = New Dictionary(Of String, String) From {{"State", "KeinAuftrag"}, {"SCS_DamageFreight", "1.5"}}})
+        info.RefreshData(New List(Of ConvoyInfoPart) From {New ConvoyInfoPart With {.Name = "State", .Value = "InFahrt"}})
+        Assert.Equal(ConvoyInfoDriveState.InFahrt, info.State)
+        Assert.Equal(1.5, info.SCS_DamageFreight)
+        Assert.Equal(ConvoyInfoDriveState.KeinAuftrag, New DriverInfo(Nothing).State)
+    End Sub
+
+    <Fact>
+    Public Sub JSONKeyValueKeepsValuesAndGivesDefaults()
+        Dim settings As New ELROREX.CyroVan.API.Helpers.JSONKeyValue("{}")
+        Assert.True(settings.GetValue(Of Boolean)("notificator.windows", True))
+        settings.SetValue(Of String)("notificator.apikey", "abc")
+        settings.SetValue("server.apiport", 4711)
+        Assert.False(settings.GetValue(Of Boolean)("design.expandBranches", False, True, Nothing))
+
+        Dim reread As New ELROREX.CyroVan.API.Helpers.JSONKeyValue(settings.ToJson)
+        Assert.Equal("abc", reread.GetValue(Of String)("notificator.apikey", ""))
+        Assert.Equal(4711, reread.GetValue(Of Integer)("server.apiport", 45349))
+        Assert.False(reread.GetValue(Of Boolean)("design.expandBranches", True))
+    End Sub
+
+    <Fact>
+    Public Sub VisibleIDGroupsThousandsWithApostrophes()
+        Assert.Equal("#7", New Speditions.Task With {.ID = 7}.VisibleID)
+        Assert.Equal("#1'234'567", New Speditions.PartialTaskInfo With {.ID = 1234567}.VisibleID)
+    End Sub
+End Class
