@@ -67,6 +67,8 @@ Namespace ServerCommunication
         Private lastID As Long
         Private ReadOnly pending As New Concurrent.ConcurrentDictionary(Of ULong, Tasks.TaskCompletionSource(Of ProtoServerOrder))
         Private exiting As Boolean
+        ''' <summary>Where events are raised: the context of the thread that made the connection (a UI thread), if it has one.</summary>
+        Private ReadOnly context As SynchronizationContext = SynchronizationContext.Current
 
         Public Event ConnectionStatusChanged(newState As ConnectionState)
         Public Event OwnConvoyInfoChanged(changed As ConvoyInfo)
@@ -93,7 +95,7 @@ Namespace ServerCommunication
             stream = newClient.GetStream()
             Dim newStream = stream
             Call New Thread(Sub() ReadLoop(newClient, newStream)) With {.IsBackground = True}.Start()
-            RaiseEvent ConnectionStatusChanged(ConnectionState.Connected)
+            Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.Connected))
         End Function
 
         ''' <summary>Sends the API key; when the server asks for a one-time password, asks otpPrompt for it and sends it.</summary>
@@ -109,7 +111,7 @@ Namespace ServerCommunication
         Public Function ExitConnectionAsync() As Tasks.Task
             exiting = True
             client?.Close()
-            RaiseEvent ConnectionStatusChanged(ConnectionState.Disconnected)
+            Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.Disconnected))
             Return Tasks.Task.CompletedTask
         End Function
 
@@ -273,11 +275,8 @@ Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As
                     If msg.ID.HasValue AndAlso pending.TryRemove(msg.ID.Value, answer) Then
                         answer.SetResult(msg)
                     Else
-                        Try
-                            Dispatch(msg)
-                        Catch ex As Exception
-                            Trace.TraceError("Error handling event {0}: {1}", msg.Order, ex)
-                        End Try
+                        If msg.Order = ServerOrder.KickedFromServer Then exiting = True ' the server ends the session: no reconnect
+                        Raise(Sub() Dispatch(msg))
                     End If
                 Loop
             Catch ex As Exception
@@ -292,9 +291,9 @@ Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As
 
         ''' <summary>Raises ConnectionLost, then Reconnecting while it connects and logs in again.</summary>
         Private Async Sub Reconnect()
-            RaiseEvent ConnectionStatusChanged(ConnectionState.ConnectionLost)
+            Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.ConnectionLost))
             Do Until exiting
-                RaiseEvent ConnectionStatusChanged(ConnectionState.Reconnecting)
+                Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.Reconnecting))
                 Try
                     Await ConnectAsync()
                     If Await Login() = LoginKeyAnswer.Successful Then Return
@@ -308,6 +307,17 @@ Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As
             Loop
         End Sub
 
+        Private Sub Raise(handler As Action)
+            Dim run As SendOrPostCallback = Sub()
+                                                Try
+                                                    handler()
+                                                Catch ex As Exception
+                                                    Trace.TraceError("Error in an event handler: {0}", ex)
+                                                End Try
+                                            End Sub
+            If context Is Nothing Then run(Nothing) Else context.Post(run, Nothing)
+        End Sub
+
         Private Sub Dispatch(msg As ProtoServerOrder)
             Select Case CType(msg.Order, ServerOrder)
                 Case ServerOrder.OwnConvoyInfoChanged : RaiseEvent OwnConvoyInfoChanged(Value(Of ConvoyInfo)(msg, 0))
@@ -316,10 +326,7 @@ Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As
                 Case ServerOrder.NewDeduct : RaiseEvent NewDeduct(Value(Of Task)(msg, 0))
                 Case ServerOrder.NewChatMessage : RaiseEvent NewChatMessage(Value(Of Chat)(msg, 0), Value(Of ChatMessage)(msg, 1))
                 Case ServerOrder.OwnTourDeducted : RaiseEvent OwnTourDeducted(Value(Of User)(msg, 0), Value(Of Task)(msg, 1))
-                Case ServerOrder.KickedFromServer
-                    ' The server ends the session after a kick: no reconnect.
-                    exiting = True
-                    RaiseEvent KickedFromServer(Value(Of String)(msg, 0))
+                Case ServerOrder.KickedFromServer : RaiseEvent KickedFromServer(Value(Of String)(msg, 0))
                 Case ServerOrder.TaskChanged : RaiseEvent TaskChanged(Value(Of Task)(msg, 0))
             End Select
         End Sub
