@@ -127,4 +127,74 @@ Public Class APIConnectionTests
         Assert.Equal("#7", New Speditions.Task With {.ID = 7}.VisibleID)
         Assert.Equal("#1'234'567", New Speditions.PartialTaskInfo With {.ID = 1234567}.VisibleID)
     End Sub
+
+    <Fact>
+    Public Async Function CompanyTasksAreFilteredByStartTimeAndDriver() As Task
+        Dim conn = Await LoggedIn("key-anna")
+
+        Dim inRange = (Await conn.GetSpedTasks(#12/2/2026#, #12/5/2026#)).Result
+        Dim ofBen = (Await conn.GetSpedTasks(#12/1/2026#, #12/15/2026#, "ben")).Result
+        Dim own = (Await conn.GetUserTasks()).Result
+
+        Assert.Equal({1232, 1233, 1234}, inRange.Select(Function(t) t.ID).ToArray)
+        Assert.Equal(8, ofBen.Count)
+        Assert.DoesNotContain(ofBen, Function(t) t.ID = 1232)
+        Assert.Equal(6, own.Count)
+        Assert.Equal(14, (Await conn.GetSpedTasks()).Result.Count)
+    End Function
+
+    <Fact>
+    Public Async Function TaskCheckChangesTheTaskAndPushesNewDeductToOtherConnections() As Task
+        Dim anna = Await LoggedIn("key-anna")
+        Dim ben = Await LoggedIn("key-ben", "123456")
+        Dim deducted As New TaskCompletionSource(Of Speditions.Task)
+        AddHandler ben.NewDeduct, Sub(t) deducted.TrySetResult(t)
+
+        Assert.Equal(GenericState.Successful, (Await anna.CheckTaskOK(1232)).State)
+        Assert.Equal(GenericState.Successful, (Await anna.CheckTaskFail(1239, "Schaden zu hoch")).State)
+
+        Dim pushed = Await Within(deducted)
+        Assert.Equal(1232, pushed.ID)
+        Assert.Equal(TaskState.Cashed, pushed.State)
+        Assert.Equal(TaskState.Cashed, (Await anna.GetTaskDetails(1232)).Result.State)
+        Dim failed = (Await anna.GetTaskDetails(1239)).Result
+        Assert.Equal(TaskState.Failed, failed.State)
+        Assert.Equal("Schaden zu hoch", failed.FailReason)
+        Assert.Equal(GenericState.Failed, (Await anna.CheckTaskOK(1232)).State)
+    End Function
+
+    <Fact>
+    Public Async Function OrdersWithoutTheirRightAreRefused() As Task
+        Dim ben = Await LoggedIn("key-ben", "123456")
+        Dim branches = (Await ben.GetBranches()).Result
+        Dim types = (Await ben.GetTruckTypes()).Result
+
+        Assert.Equal(GenericState.NoRights, (Await ben.CheckTaskOK(1239)).State)
+        Assert.Equal(GenericState.NoRights, (Await ben.SellBranch(branches(2))).State)
+        Assert.Equal(GenericState.NoRights, (Await ben.BuyTruck(branches(0), types(0), "B-CV 999", "")).State)
+        Assert.Equal(TaskState.Completed, (Await ben.GetTaskDetails(1239)).Result.State)
+        Assert.Equal(3, (Await ben.GetTrucks()).Result.Count)
+    End Function
+
+    <Fact>
+    Public Async Function ScreenshotUploadMarksTheTask() As Task
+        Dim conn = Await LoggedIn("key-anna")
+        Using image As New System.Drawing.Bitmap(300, 300)
+            Assert.Equal(GenericState.Successful, (Await conn.UploadTaskScreen(1236, image)).State)
+        End Using
+        Assert.Equal(1, (Await conn.GetUserTasks()).Result.Single(Function(t) t.ID = 1236).HasScreenshot)
+    End Function
+
+    <Fact>
+    Public Sub FS19ControllerReadsUsedAndFreeSlots()
+        Dim controller As New ELROREX.CyroVan.API.Objects.FS19.FS19Controller
+        controller.ReadServerXML("<Server game=""Farming Simulator 19""><Slots capacity=""3"" numUsed=""1"">" &
+                                 "<Player isUsed=""true"" isAdmin=""true"" uptime=""42"">Bauer Hans</Player>" &
+                                 "<Player isUsed=""false""/><Player isUsed=""false""/></Slots></Server>")
+        Assert.Equal(3, controller.Slots.Count)
+        Assert.Equal("Bauer Hans", controller.Slots(0).Name)
+        Assert.True(controller.Slots(0).IsAdmin)
+        Assert.Equal(42, controller.Slots(0).Uptime)
+        Assert.False(controller.Slots(1).IsUsed)
+    End Sub
 End Class
