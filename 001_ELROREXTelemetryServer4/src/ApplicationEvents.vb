@@ -7,7 +7,7 @@ Namespace My
         Public ReadOnly Property Initialized As Boolean
 
         ''' <summary>The OMSI plugin file that ships with the program.</summary>
-        Public ReadOnly Property OMSIPathOPL As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plugins", "omsi2-plugin.opl")
+        Public ReadOnly Property OMSIPathOPL As String = Path.Combine(PluginSetup.ProgramFolder, "Plugins", "omsi2-plugin.opl")
 
         ''' <summary>
         ''' One-time set-up: carries out the install argument that the window's buttons start the

@@ -6,7 +6,9 @@ Public Module PluginSetup
     Private ReadOnly Log As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
     ''' <summary>The Plugins keys of ETS2 and ATS that the games (and CheckSCSState) read.</summary>
     Public ReadOnly SCSPluginKeys As String() = {"SOFTWARE\SCS Software\Euro Truck Simulator 2\Plugins", "SOFTWARE\SCS Software\American Truck Simulator\Plugins"}
-    Public ReadOnly SCSPluginDLL As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plugins", "scs-telemetry.dll")
+    ''' <summary>The folder of the program and its Plugins folder.</summary>
+    Public ReadOnly ProgramFolder As String = Path.GetDirectoryName(GetType(PluginSetup).Assembly.Location)
+    Public ReadOnly SCSPluginDLL As String = Path.Combine(ProgramFolder, "Plugins", "scs-telemetry.dll")
 
     Public Sub Run(args As IEnumerable(Of String))
         For Each arg In args

@@ -34,7 +34,7 @@ Public Class ServerData
     Public Property Branches As New List(Of Branch)
     Public Property Trucks As New List(Of Truck)
     Public Property TruckTypes As New List(Of TruckType)
-    Public Property SpedTargets As New List(Of SpedTarget)
+    Public Property SpedTargets As New List(Of SpeditionTarget)
     Public Property SaveGames As New List(Of SaveGame)
 End Class
 
@@ -201,7 +201,7 @@ Public Class Server
             Case ServerOrder.UserStats
                 Return Ok(Data.Users.Select(Function(a)
                                                 Dim cashed = Data.Tasks.Where(Function(t) DriverOf(t) = a.User.UserName AndAlso t.State = TaskState.Cashed).ToList
-                                                Return New UserStat With {.UserName = a.User.UserName, .Tasks = cashed.Count, .Kilometers = cashed.Sum(Function(t) t.Endkm - t.Startkm), .Income = cashed.Sum(Function(t) t.Income)}
+                                                Return New UserStatistic With {.UserName = a.User.UserName, .Tasks = cashed.Count, .Kilometers = cashed.Sum(Function(t) t.Endkm - t.Startkm), .Income = cashed.Sum(Function(t) t.Income)}
                                             End Function).ToList)
         End Select
         Return HandleFleet(account, order, msg)

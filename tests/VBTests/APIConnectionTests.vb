@@ -7,7 +7,7 @@ Imports Speditions = ELROREX.CyroVan.API.Objects.Speditions
 Public Class APIConnectionTests
     Implements IDisposable
 
-    Private ReadOnly server As New CyroVanServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data.json"), 0)
+    Private ReadOnly server As New CyroVanServer.Server(Path.Combine(Path.GetDirectoryName(GetType(APIConnectionTests).Assembly.Location), "data.json"), 0)
 
     Public Sub New()
         server.Start()
@@ -22,6 +22,8 @@ Public Class APIConnectionTests
     End Function
 
     Friend Async Function LoggedIn(key As String, Optional otp As String = Nothing) As Task(Of APIConnection)
+        ' Without a context the connection raises its events in the order they arrive (xunit's context runs them on several threads).
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         Dim conn As New APIConnection(key, Function() Task.FromResult(otp), "127.0.0.1", server.Port)
         Await conn.ConnectAsync()
         Assert.Equal(LoginKeyAnswer.Successful, Await conn.Login())

@@ -1,31 +1,28 @@
 Imports System.IO
-Imports System.Net.Http
-Imports System.Text
 Imports ELROREX.Telemetry.Server4
 Imports Microsoft.Win32
 Imports TelemetryApp = ELROREX.Telemetry.Server4.My.MyProject
 
 Public Class TelemetryServerTests
     <Fact>
-    Public Async Function ServerAnswersClientsWithThePluginsTelemetryWhileItFeeds() As Task
+    Public Sub ServerAnswersClientsWithThePluginsTelemetryWhileItFeeds()
         Server.ConnectionTimeout = TimeSpan.FromMilliseconds(500)
         Dim telemetry As New Server
         telemetry.Start()
         Try
-            Using client As New HttpClient
-                Dim posted = Await client.PostAsync("http://127.0.0.1:25552/scs", New StringContent("{""speed"":81}", Encoding.UTF8, "application/json"))
-                Assert.True(posted.IsSuccessStatusCode)
+            Using client As New Net.WebClient
+                client.UploadString("http://127.0.0.1:25552/scs", "{""speed"":81}")
                 Assert.True(telemetry.ConnectedETS)
                 Assert.False(telemetry.ConnectedOMSI)
-                Assert.Equal("{""speed"":81}", Await client.GetStringAsync("http://127.0.0.1:25552/scs"))
-                Assert.Equal("{""scs"":{""speed"":81},""omsi"":null,""msfs"":null}", Await client.GetStringAsync("http://127.0.0.1:25552/"))
+                Assert.Equal("{""speed"":81}", client.DownloadString("http://127.0.0.1:25552/scs"))
+                Assert.Equal("{""scs"":{""speed"":81},""omsi"":null,""msfs"":null}", client.DownloadString("http://127.0.0.1:25552/"))
             End Using
-            Await Task.Delay(700)
+            Threading.Thread.Sleep(700)
             Assert.False(telemetry.ConnectedETS)
         Finally
             telemetry.Stopp()
         End Try
-    End Function
+    End Sub
 
     <Fact>
     Public Sub SCSArgumentsAddAndRemoveThePluginValue()

@@ -22,6 +22,19 @@ Namespace Pages
             InitializeComponent()
 
             ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
+            autoRefresh.Start()
+        End Sub
+
+        ''' <summary>Runs RefreshSavegame every NUD_autorefresh seconds while that is above 0.</summary>
+        Private WithEvents autoRefresh As New DispatcherTimer With {.Interval = TimeSpan.FromSeconds(1)}
+        Private secondsSinceRefresh As Integer
+
+        Private Async Sub autoRefresh_Tick(sender As Object, e As EventArgs) Handles autoRefresh.Tick
+            secondsSinceRefresh += 1
+            If NUD_autorefresh.Value > 0 AndAlso secondsSinceRefresh >= NUD_autorefresh.Value Then
+                secondsSinceRefresh = 0
+                Await RefreshSavegame()
+            End If
         End Sub
 
         Public Async Function LoadData() As Task(Of Boolean) Implements IPage.LoadData

@@ -115,14 +115,14 @@ Namespace Objects.Speditions
     End Class
 
     ''' <summary>A target the company set itself, e.g. kilometres in a month, and how far it got.</summary>
-    Public Class SpedTarget
+    Public Class SpeditionTarget
         Public Property Name As String
         Public Property Target As Double
         Public Property Reached As Double
     End Class
 
     ''' <summary>A driver's totals over the company's cashed tasks.</summary>
-    Public Class UserStat
+    Public Class UserStatistic
         Public Property UserName As String
         Public Property Tasks As Integer
         Public Property Kilometers As Double

@@ -218,12 +218,12 @@ Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As
             Return Request(Of Answer(Of Truck))(ServerOrder.MoveTruck, truck.ID, branch.ID)
         End Function
 
-        Public Function GetSpedTargets() As Tasks.Task(Of ListAnswer(Of SpedTarget))
-            Return Request(Of ListAnswer(Of SpedTarget))(ServerOrder.SpedTargets)
+        Public Function GetSpedTargets() As Tasks.Task(Of ListAnswer(Of SpeditionTarget))
+            Return Request(Of ListAnswer(Of SpeditionTarget))(ServerOrder.SpedTargets)
         End Function
 
-        Public Function GetUserStats() As Tasks.Task(Of ListAnswer(Of UserStat))
-            Return Request(Of ListAnswer(Of UserStat))(ServerOrder.UserStats)
+        Public Function GetUserStats() As Tasks.Task(Of ListAnswer(Of UserStatistic))
+            Return Request(Of ListAnswer(Of UserStatistic))(ServerOrder.UserStats)
         End Function
 
         Public Function GetSaveGames() As Tasks.Task(Of ListAnswer(Of SaveGame))
