@@ -122,9 +122,14 @@ Public Class Server
 
     ''' <summary>Pushes an event to every connection logged in as username; returns how many.</summary>
     Private Function Push(username As String, order As ServerOrder, ParamArray values() As Object) As Integer
+        Return Push(Function(s) s.Account?.User.UserName = username, order, values)
+    End Function
+
+    ''' <summary>Pushes an event to every connection that target picks; returns how many.</summary>
+    Private Function Push(target As Func(Of Session, Boolean), order As ServerOrder, values() As Object) As Integer
         Dim targets As List(Of Session)
         SyncLock sessions
-            targets = sessions.Where(Function(s) s.Account?.User.UserName = username).ToList
+            targets = sessions.Where(target).ToList
         End SyncLock
         targets.ForEach(Sub(s) Send(s, order, Nothing, values))
         Return targets.Count
@@ -177,7 +182,7 @@ Public Class Server
                     task.FailReason = Str(msg, 1)
                 Else
                     task.State = TaskState.Cashed
-                    Data.Users.ForEach(Sub(a) Push(a.User.UserName, ServerOrder.NewDeduct, task))
+                    Push(Function(s) s.Account IsNot Nothing, ServerOrder.NewDeduct, {task})
                     Push(DriverOf(task), ServerOrder.OwnTourDeducted, task.User, task)
                 End If
                 Return Ok(task)

@@ -21,12 +21,15 @@ Public Class APIConnectionTests
         Throw New InvalidOperationException("no one-time password expected")
     End Function
 
-    Friend Async Function LoggedIn(key As String, Optional otp As String = Nothing) As Task(Of APIConnection)
+    ''' <summary>A connection that logged in with key, answering a one-time-password prompt with otp (none expected without it).</summary>
+    Friend Async Function LogIn(key As String, Optional otp As String = Nothing, Optional expected As LoginKeyAnswer = LoginKeyAnswer.Successful) As Task(Of APIConnection)
         ' Without a context the connection raises its events in the order they arrive (xunit's context runs them on several threads).
         Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-        Dim conn As New APIConnection(key, Function() Task.FromResult(otp), "127.0.0.1", server.Port)
+        Dim prompt As Func(Of Task(Of String)) = AddressOf Fail
+        If otp IsNot Nothing Then prompt = Function() Task.FromResult(otp)
+        Dim conn As New APIConnection(key, prompt, "127.0.0.1", server.Port)
         Await conn.ConnectAsync()
-        Assert.Equal(LoginKeyAnswer.Successful, Await conn.Login())
+        Assert.Equal(expected, Await conn.Login())
         Return conn
     End Function
 
@@ -37,7 +40,7 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function LoginAndUserDataAreReadIntoObjects() As Task
-        Dim conn = Await LoggedIn("key-anna")
+        Dim conn = Await LogIn("key-anna")
 
         Dim whoami = (Await conn.GetWhoAmI()).Result
         Assert.Equal("anna", whoami.User.FormatName)
@@ -55,24 +58,17 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function LoginRefusesWrongKeysAndPasswordsAndASecondLogin() As Task
-        Dim wrong As New APIConnection("no-such-key", AddressOf Fail, "127.0.0.1", server.Port)
-        Await wrong.ConnectAsync()
-        Assert.Equal(LoginKeyAnswer.WrongKey, Await wrong.Login())
-
-        Dim badOtp As New APIConnection("key-ben", Function() Task.FromResult("000000"), "127.0.0.1", server.Port)
-        Await badOtp.ConnectAsync()
-        Assert.Equal(LoginKeyAnswer.WrongOneTimePassword, Await badOtp.Login())
-        Dim ben = Await LoggedIn("key-ben", "123456")
+        Await LogIn("no-such-key", expected:=LoginKeyAnswer.WrongKey)
+        Await LogIn("key-ben", "000000", LoginKeyAnswer.WrongOneTimePassword)
+        Dim ben = Await LogIn("key-ben", "123456")
         Assert.Equal("ben", (Await ben.GetWhoAmI()).Result.User.UserName)
 
-        Dim second As New APIConnection("key-ben", Function() Task.FromResult("123456"), "127.0.0.1", server.Port)
-        Await second.ConnectAsync()
-        Assert.Equal(LoginKeyAnswer.KeyIsCurrentlyActive, Await second.Login())
+        Await LogIn("key-ben", "123456", LoginKeyAnswer.KeyIsCurrentlyActive)
     End Function
 
     <Fact>
     Public Async Function PushedEventsAreRaisedWithTheirValues() As Task
-        Dim conn = Await LoggedIn("key-anna")
+        Dim conn = Await LogIn("key-anna")
         Dim ferry As New TaskCompletionSource(Of String)
         Dim kicked As New TaskCompletionSource(Of String)
         AddHandler conn.FerryUsed, Sub(from, [to], value, currency, company) ferry.TrySetResult($"{from}>{[to]} {value} {currency} {company}")
@@ -86,7 +82,7 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function ConnectionLostThenReconnecting() As Task
-        Dim conn = Await LoggedIn("key-anna")
+        Dim conn = Await LogIn("key-anna")
         Dim states As New List(Of ConnectionState)
         Dim reconnecting As New TaskCompletionSource(Of Boolean)
         AddHandler conn.ConnectionStatusChanged, Sub(state)
@@ -132,7 +128,7 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function CompanyTasksAreFilteredByStartTimeAndDriver() As Task
-        Dim conn = Await LoggedIn("key-anna")
+        Dim conn = Await LogIn("key-anna")
 
         Dim inRange = (Await conn.GetSpedTasks(#12/2/2026#, #12/5/2026#)).Result
         Dim ofBen = (Await conn.GetSpedTasks(#12/1/2026#, #12/15/2026#, "ben")).Result
@@ -147,8 +143,8 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function TaskCheckChangesTheTaskAndPushesNewDeductToOtherConnections() As Task
-        Dim anna = Await LoggedIn("key-anna")
-        Dim ben = Await LoggedIn("key-ben", "123456")
+        Dim anna = Await LogIn("key-anna")
+        Dim ben = Await LogIn("key-ben", "123456")
         Dim deducted As New TaskCompletionSource(Of Speditions.Task)
         AddHandler ben.NewDeduct, Sub(t) deducted.TrySetResult(t)
 
@@ -167,7 +163,7 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function OrdersWithoutTheirRightAreRefused() As Task
-        Dim ben = Await LoggedIn("key-ben", "123456")
+        Dim ben = Await LogIn("key-ben", "123456")
         Dim branches = (Await ben.GetBranches()).Result
         Dim types = (Await ben.GetTruckTypes()).Result
 
@@ -180,7 +176,7 @@ Public Class APIConnectionTests
 
     <Fact>
     Public Async Function ScreenshotUploadMarksTheTask() As Task
-        Dim conn = Await LoggedIn("key-anna")
+        Dim conn = Await LogIn("key-anna")
         Using image As New System.Drawing.Bitmap(300, 300)
             Assert.Equal(GenericState.Successful, (Await conn.UploadTaskScreen(1236, image)).State)
         End Using

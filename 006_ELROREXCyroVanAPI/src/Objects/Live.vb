@@ -30,18 +30,19 @@ Namespace Objects.Live
 
         Public ReadOnly Property State As ConvoyInfoDriveState
             Get
-                Dim value As String = Nothing
-                If Not Values.TryGetValue("State", value) Then Return ConvoyInfoDriveState.KeinAuftrag
-                Return [Enum].Parse(GetType(ConvoyInfoDriveState), value)
+                Return [Enum].Parse(GetType(ConvoyInfoDriveState), Read("State", "KeinAuftrag"))
             End Get
         End Property
 
         Public ReadOnly Property SCS_DamageFreight As Double
             Get
-                Dim value As String = Nothing
-                If Not Values.TryGetValue("SCS_DamageFreight", value) Then Return 0
-                Return Double.Parse(value, CultureInfo.InvariantCulture)
+                Return Double.Parse(Read("SCS_DamageFreight", "0"), CultureInfo.InvariantCulture)
             End Get
         End Property
+
+        Private Function Read(name As String, fallback As String) As String
+            Dim value As String = Nothing
+            Return If(Values.TryGetValue(name, value), value, fallback)
+        End Function
     End Class
 End Namespace

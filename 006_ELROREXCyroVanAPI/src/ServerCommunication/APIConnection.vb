@@ -92,8 +92,8 @@ Namespace ServerCommunication
             Dim newClient As New TcpClient
             Await newClient.ConnectAsync(host, port)
             client = newClient
-            stream = newClient.GetStream()
-            Dim newStream = stream
+            Dim newStream = newClient.GetStream()
+            stream = newStream
             Call New Thread(Sub() ReadLoop(newClient, newStream)) With {.IsBackground = True}.Start()
             Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.Connected))
         End Function
@@ -127,7 +127,7 @@ Namespace ServerCommunication
             Return Request(Of Answer(Of ConvoyInfo))(ServerOrder.FullConvInfo)
         End Function
 
-Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As Tasks.Task(Of ListAnswer(Of String))
+        Public Function GetUserNames(includeOwn As Boolean, onlyWithTasks As Boolean) As Tasks.Task(Of ListAnswer(Of String))
             Return Request(Of ListAnswer(Of String))(ServerOrder.UserNames, includeOwn, onlyWithTasks)
         End Function
 
