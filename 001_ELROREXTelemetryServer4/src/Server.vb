@@ -50,6 +50,7 @@ Public Class Server
     End Sub
 
     Public Sub Stopp()
+        listener.Stop() ' under Mono, Close alone leaves IsListening True and Serve looping
         listener.Close()
     End Sub
 

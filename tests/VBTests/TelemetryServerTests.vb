@@ -22,6 +22,15 @@ Public Class TelemetryServerTests
         Finally
             telemetry.Stopp()
         End Try
+        Dim warnings As New NLog.Targets.MemoryTarget
+        Dim config As New NLog.Config.LoggingConfiguration
+        config.AddRule(NLog.LogLevel.Warn, NLog.LogLevel.Fatal, warnings)
+        NLog.LogManager.Configuration = config
+        Threading.Thread.Sleep(1000)
+        Assert.Empty(warnings.Logs)
+        Dim freed As New Net.Sockets.TcpListener(Net.IPAddress.Any, Server.Port)
+        freed.Start()
+        freed.Stop()
     End Sub
 
     <Fact>
