@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Windows.Threading
 Imports DiscordRPC
 Imports ELROREX.CyroVan.API.Objects.Users
+Imports ELROREX.CyroVan.API.ServerCommunication.Answers
 Imports ELROREX.CyroVan.ClientWPF.Frontend
 Imports Newtonsoft.Json
 
@@ -15,6 +16,17 @@ Namespace Global.ELROREX.CyroVan.API.Helpers
             If texts Is Nothing Then texts = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Locale", "de.json")))
             Dim text As String = Nothing
             Return String.Format(If(texts.TryGetValue(key, text), text, key), values)
+        End Function
+
+        ''' <summary>The answer to a server order; when the request fails, Nothing, after the failure is logged and shown.</summary>
+        Public Async Function Answered(Of T)(par As MainWindow, order As Task(Of Answer(Of T))) As Task(Of Answer(Of T))
+            Try
+                Return Await order
+            Catch ex As Exception
+                NLog.LogManager.GetCurrentClassLogger().Error(ex, "Error carrying out an order")
+                par.tvm.ShowError(GetLocale("spedition.failed", ex.Message))
+                Return Nothing
+            End Try
         End Function
 
         ''' <summary>Disables the control while action runs.</summary>

@@ -7,7 +7,8 @@ Imports Speditions = ELROREX.CyroVan.API.Objects.Speditions
 Public Class APIConnectionTests
     Implements IDisposable
 
-    Private ReadOnly server As New CyroVanServer.Server(Path.Combine(Path.GetDirectoryName(GetType(APIConnectionTests).Assembly.Location), "data.json"), 0)
+    Private Shared ReadOnly dataFile As String = Path.Combine(Path.GetDirectoryName(GetType(APIConnectionTests).Assembly.Location), "data.json")
+    Private ReadOnly server As New CyroVanServer.Server(dataFile, 0)
 
     Public Sub New()
         server.Start()
@@ -80,20 +81,60 @@ Public Class APIConnectionTests
         Assert.Equal("Wartungsarbeiten am Server", Await Within(kicked))
     End Function
 
+    ''' <summary>A UI thread's context: runs what is posted to it, in order, on one thread of its own.</summary>
+    Private Class OneThreadContext
+        Inherits Threading.SynchronizationContext
+        Private ReadOnly queue As New Concurrent.BlockingCollection(Of Action)
+        Public ReadOnly Thread As Threading.Thread
+
+        Public Sub New()
+            Thread = New Threading.Thread(Sub()
+                                              SetSynchronizationContext(Me)
+                                              For Each work In queue.GetConsumingEnumerable()
+                                                  work()
+                                              Next
+                                          End Sub) With {.IsBackground = True}
+            Thread.Start()
+        End Sub
+
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            queue.Add(Sub() d(state))
+        End Sub
+    End Class
+
     <Fact>
     Public Async Function ConnectionLostThenReconnecting() As Task
-        Dim conn = Await LogIn("key-anna")
+        Dim ui As New OneThreadContext
+        Dim prompts = 0
+        Dim askedAgain As New TaskCompletionSource(Of Threading.Thread)(TaskCreationOptions.RunContinuationsAsynchronously)
+        Threading.SynchronizationContext.SetSynchronizationContext(ui)
+        Dim conn As New APIConnection("key-ben", Function()
+                                                     prompts += 1
+                                                     If prompts = 2 Then askedAgain.TrySetResult(Threading.Thread.CurrentThread)
+                                                     Return Task.FromResult("123456")
+                                                 End Function, "127.0.0.1", server.Port)
         Dim states As New List(Of ConnectionState)
         Dim reconnecting As New TaskCompletionSource(Of Boolean)
         AddHandler conn.ConnectionStatusChanged, Sub(state)
-                                                     SyncLock states
-                                                         states.Add(state)
-                                                     End SyncLock
+                                                     states.Add(state)
                                                      If state = ConnectionState.Reconnecting Then reconnecting.TrySetResult(True)
                                                  End Sub
+        Await conn.ConnectAsync()
+        Assert.Equal(LoginKeyAnswer.Successful, Await conn.Login())
+        Dim port = server.Port
         server.Stop()
         Await Within(reconnecting)
-        Assert.Equal({ConnectionState.ConnectionLost, ConnectionState.Reconnecting}, states.Take(2).ToArray)
+        Assert.Equal({ConnectionState.Connected, ConnectionState.ConnectionLost, ConnectionState.Reconnecting}, states.Take(3).ToArray)
+
+        Dim back As New CyroVanServer.Server(dataFile, port)
+        back.Start()
+        Try
+            Assert.Same(ui.Thread, Await Within(askedAgain))
+            Assert.Equal("ben", (Await conn.GetWhoAmI()).Result.User.UserName)
+            Assert.Equal("task sent to 1 connection(s) of ben", back.Command("task ben 1232"))
+        Finally
+            back.Stop()
+        End Try
         Await conn.ExitConnectionAsync()
     End Function
 

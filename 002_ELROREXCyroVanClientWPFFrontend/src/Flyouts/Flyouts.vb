@@ -2,6 +2,7 @@ Namespace Flyouts
     ''' <summary>A window over the main window that lists what the server holds for one topic.</summary>
     Public Class ListFlyout
         Inherits Window
+        Private Shared ReadOnly Log As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
 
         Public Sub New(par As MainWindow, title As String, load As Func(Of Task(Of IEnumerable)))
             Me.Title = title
@@ -11,11 +12,16 @@ Namespace Flyouts
             WindowStartupLocation = WindowStartupLocation.CenterOwner
             Content = New DataGrid With {.IsReadOnly = True}
             Show()
-            Fill(load)
+            Fill(par, load)
         End Sub
 
-        Private Async Sub Fill(load As Func(Of Task(Of IEnumerable)))
-            CType(Content, DataGrid).ItemsSource = Await load()
+        Private Async Sub Fill(par As MainWindow, load As Func(Of Task(Of IEnumerable)))
+            Try
+                CType(Content, DataGrid).ItemsSource = Await load()
+            Catch ex As Exception
+                Log.Error(ex, "Error loading " & Title)
+                par.tvm.ShowError(GetLocale("load.failed", ex.Message))
+            End Try
         End Sub
     End Class
 

@@ -285,11 +285,11 @@ Namespace ServerCommunication
                     Dim answer As Tasks.TaskCompletionSource(Of ProtoServerOrder) = Nothing
                     If pending.TryRemove(id, answer) Then answer.TrySetException(New IOException("Verbindung zum Server verloren.", ex))
                 Next
-                If Not exiting AndAlso myClient Is client Then Reconnect()
+                If Not exiting AndAlso myClient Is client Then Raise(AddressOf Reconnect)
             End Try
         End Sub
 
-        ''' <summary>Raises ConnectionLost, then Reconnecting while it connects and logs in again.</summary>
+        ''' <summary>Raises ConnectionLost, then Reconnecting while it connects and logs in again (on the context, so the prompt is asked there).</summary>
         Private Async Sub Reconnect()
             Raise(Sub() RaiseEvent ConnectionStatusChanged(ConnectionState.ConnectionLost))
             Do Until exiting
@@ -297,12 +297,12 @@ Namespace ServerCommunication
                 Try
                     Await ConnectAsync()
                     If Await Login() = LoginKeyAnswer.Successful Then Return
-                    Dim refused = client
-                    client = Nothing
-                    refused.Close()
                 Catch ex As Exception
                     Trace.TraceWarning("Reconnect failed: {0}", ex.Message)
                 End Try
+                Dim failed = client
+                client = Nothing
+                failed?.Close()
                 Await Tasks.Task.Delay(2000)
             Loop
         End Sub

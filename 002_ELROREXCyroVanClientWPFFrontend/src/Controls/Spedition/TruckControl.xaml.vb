@@ -24,7 +24,8 @@ Namespace Controls.Spedition
         End Sub
 
         Private Async Function Carry(order As Threading.Tasks.Task(Of Answer(Of Truck))) As Threading.Tasks.Task
-            Dim answer = Await order
+            Dim answer = Await Answered(par, order)
+            If answer Is Nothing Then Return
             If answer.State <> GenericState.Successful Then par.tvm.ShowError(GetLocale("spedition.failed", answer.State))
             RaiseEvent DataChanged()
         End Function
