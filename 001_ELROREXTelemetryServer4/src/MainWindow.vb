@@ -92,7 +92,11 @@ Public Class MainWindow
 
     Private Sub CheckSCSState()
         Try
-            If Not If(Registry.LocalMachine.OpenSubKey("SOFTWARE\SCS Software\Euro Truck Simulator 2\Plugins")?.GetValueNames.Contains("ELROREXTelemetry"), False) Then
+            Dim installed As Boolean
+            Using key = Registry.LocalMachine.OpenSubKey("SOFTWARE\SCS Software\Euro Truck Simulator 2\Plugins")
+                installed = If(key?.GetValueNames.Contains("ELROREXTelemetry"), False)
+            End Using
+            If Not installed Then
                 If GB_SCS.ForeColor <> Color.DarkRed Then GB_SCS.ForeColor = Color.DarkRed
                 If GB_SCS.Text <> "SCS (ETS2/ATS)" Then GB_SCS.Text = "SCS (ETS2/ATS)"
                 If LBL_scs_status.Text <> My.Resources.State_NotInstalled Then LBL_scs_status.Text = My.Resources.State_NotInstalled
@@ -203,7 +207,8 @@ Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub Form1_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub Form1_Closing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        If e.CloseReason = CloseReason.WindowsShutDown Then Return
         Log.Info("Minimize to Tray")
         Me.Visible = False
         e.Cancel = True
@@ -226,6 +231,7 @@ Public Class MainWindow
             End
         Catch ex As Exception
             Log.Error(ex, "Error on Reinstall Click!")
+            NI_telemetry.Visible = True
             MsgBox(My.Resources.AdministratorRightsNeeded, MsgBoxStyle.ApplicationModal, "ELROREX TelemetryServer")
         End Try
 
@@ -242,6 +248,7 @@ Public Class MainWindow
             End
         Catch ex As Exception
             Log.Error(ex, "Error on Uninstall Click!")
+            NI_telemetry.Visible = True
             MsgBox(My.Resources.AdministratorRightsNeeded, MsgBoxStyle.ApplicationModal, "ELROREX TelemetryServer")
         End Try
     End Sub
@@ -257,6 +264,7 @@ Public Class MainWindow
             End
         Catch ex As Exception
             Log.Error(ex, "Error on OMSI-Install Click!")
+            NI_telemetry.Visible = True
             MsgBox(My.Resources.AdministratorRightsNeeded, MsgBoxStyle.ApplicationModal, "ELROREX TelemetryServer")
         End Try
     End Sub
@@ -271,6 +279,7 @@ Public Class MainWindow
             End
         Catch ex As Exception
             Log.Error(ex, "Error on OMSI-Uninstall Click!")
+            NI_telemetry.Visible = True
             MsgBox(My.Resources.AdministratorRightsNeeded, MsgBoxStyle.ApplicationModal, "ELROREX TelemetryServer")
         End Try
     End Sub
@@ -307,11 +316,14 @@ Public Class MainWindow
             Case HashType.SHA512 : do_hash = SHA512.Create()
             Case Else : Throw New ArgumentException()
         End Select
-        Dim my_file = File.OpenRead(file_name)
-        my_file.Position = 0
-        Dim hash_byte = do_hash.ComputeHash(my_file)
-        Dim result$ = PrintByteArray(hash_byte)
-        my_file.Close()
+        Dim result$
+        Using do_hash
+            Using my_file = File.OpenRead(file_name)
+                my_file.Position = 0
+                Dim hash_byte = do_hash.ComputeHash(my_file)
+                result = PrintByteArray(hash_byte)
+            End Using
+        End Using
 
         Return result
     End Function
