@@ -179,7 +179,7 @@ Public Class Auftrage : Implements IPage
         If ptA IsNot Nothing Then Me.Dispatcher.Invoke(Sub() RefreshPartialTasks(ptA.Result))
     End Sub
     Private Sub TXT_id_TextChanged(sender As Object, e As TextChangedEventArgs) Handles TXT_id.TextChanged
-        Me.Dispatcher.Invoke(Sub() RefreshPartialTasks(ptA.Result))
+        If ptA IsNot Nothing Then Me.Dispatcher.Invoke(Sub() RefreshPartialTasks(ptA.Result))
     End Sub
 
     Public Async Function LoadData() As System.Threading.Tasks.Task(Of Boolean) Implements IPage.LoadData
@@ -319,19 +319,20 @@ Public Class Auftrage : Implements IPage
         If isScreeninUpload Then Return
         isScreeninUpload = True
         Try
-            Dim i As System.Drawing.Image = System.Drawing.Image.FromFile(path)
-            ' Either side under 300 pixels rejects the image. For example, 1920×280 is refused.
-            If i.Width < 300 OrElse i.Height < 300 Then
-                par.tvm.ShowError(Funktionen.GetLocale("tasks.screenshot.fail.tosmall"), Nothing)
-                isScreeninUpload = False
-                Return
-            End If
-            Dim a = Await par.Conn.UploadTaskScreen(t.ID, i)
-            If a.State = GenericState.Successful Then
-                par.tvm.ShowSuccess(Funktionen.GetLocale("tasks.screenshot.ok"), Nothing)
-            Else
-                par.tvm.ShowError(Funktionen.GetLocale("tasks.screenshot.fail"), Nothing)
-            End If
+            Using i As System.Drawing.Image = System.Drawing.Image.FromFile(path)
+                ' Either side under 300 pixels rejects the image. For example, 1920×280 is refused.
+                If i.Width < 300 OrElse i.Height < 300 Then
+                    par.tvm.ShowError(Funktionen.GetLocale("tasks.screenshot.fail.tosmall"), Nothing)
+                    isScreeninUpload = False
+                    Return
+                End If
+                Dim a = Await par.Conn.UploadTaskScreen(t.ID, i)
+                If a.State = GenericState.Successful Then
+                    par.tvm.ShowSuccess(Funktionen.GetLocale("tasks.screenshot.ok"), Nothing)
+                Else
+                    par.tvm.ShowError(Funktionen.GetLocale("tasks.screenshot.fail"), Nothing)
+                End If
+            End Using
         Catch ex As Exception
             Log.Error(ex, "Error uploading Screenshot")
             par.tvm.ShowError(Funktionen.GetLocale("tasks.screenshot.fail"), Nothing)

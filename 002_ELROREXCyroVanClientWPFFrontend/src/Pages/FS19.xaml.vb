@@ -42,8 +42,13 @@ Namespace Pages
             Return Await Task.FromResult(True)
         End Function
 
-        Private Sub CMD_refreh_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refreh.Click
-            RefreshServerAPI().GetAwaiter()
+        Private Async Sub CMD_refreh_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refreh.Click
+            Try
+                Await RefreshServerAPI()
+            Catch ex As Exception
+                Log.Error(ex, "FS19 server API")
+                MainWindow.Instance.tvm.ShowError("Fehler beim Abrufen der Daten.")
+            End Try
 
 
         End Sub
@@ -123,8 +128,11 @@ Namespace Pages
                                 If Not target.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
                                     Throw New IOException("Ungültiger Eintrag im Savegame-Archiv: " & entry.FullName)
                                 End If
-                                Using fs As FileStream = File.Create(target)
-                                    entry.Open().CopyTo(fs)
+                                ' A folder entry has no name; its folder is made with the files in it.
+                                If entry.Name = "" Then Continue For
+                                Directory.CreateDirectory(Path.GetDirectoryName(target))
+                                Using fs As FileStream = File.Create(target), source = entry.Open()
+                                    source.CopyTo(fs)
                                 End Using
                             Next
                         End Using

@@ -96,6 +96,8 @@ Public Class Branch
                 AddHandler bt.DataChanged, AddressOf DataChangedRaiser
                 UG_trucks.Children.Add(bt)
             Next
+        Else
+            EXP_trucks.Visibility = Visibility.Collapsed
         End If
 
         ' The truck controls are rebuilt visible, so the last filter is applied again to keep them
@@ -131,7 +133,7 @@ Public Class Branch
             CMD_buy_truck.IsEnabled = False
             Return
         End If
-        CMD_buy_truck.IsEnabled = True
+        CMD_buy_truck.IsEnabled = par.MyRights.HasRight("branch.buyTruck")
     End Sub
 
     ''' <summary>
