@@ -20,7 +20,7 @@ namespace STSPluginLib
 
         public bool Connected { get; private set; }
 
-        private Thread ReadThread { get; }
+        private Thread ReadThread { get; set; }
 
         public delegate void EreignisTriggeredEventHandler(STSEreignisResponse response);
 
@@ -45,8 +45,9 @@ namespace STSPluginLib
             {
                 this.Client.Connect(this.Host, 3691);
                 this.ClientStream = this.Client.GetStream();
+                this.ReadThread = new Thread(Read) { IsBackground = true };
                 this.ReadThread.Start();
-                while (!this.readFinished)
+                while (!this.readFinished && this.ReadThread.IsAlive)
                 {
 
                 }
@@ -232,7 +233,7 @@ namespace STSPluginLib
                     {
                         Task.Run(() =>
                         {
-                            this.EreignisTriggered.Invoke(line.FromXML<STSEreignisResponse>());
+                            this.EreignisTriggered?.Invoke(line.FromXML<STSEreignisResponse>());
                         });
                     }
                     else
@@ -283,7 +284,7 @@ namespace STSPluginLib
                 var answer = "";
                 if (waitAnswer)
                 {
-                    while (!this.readFinished)
+                    while (!this.readFinished && this.ReadThread.IsAlive)
                     {
 
                     }

@@ -89,6 +89,54 @@ public class STSPluginConnectionTests
     }
 
     [Fact]
+    public void ConnectAgainAfterDisconnect()
+    {
+        var sim = new StsSimulator(Path.Combine(AppContext.BaseDirectory, "layout.xml"));
+        sim.Start();
+        try
+        {
+            using var connection = new STSPluginConnection("127.0.0.1");
+            Assert.Equal(300, connection.Connect().Code);
+            connection.Disconnect();
+
+            Assert.Equal(300, connection.Connect()?.Code);
+            Assert.True(connection.Register("Test", "ELROREX", "1", 1, "Test").Ok);
+        }
+        finally
+        {
+            sim.Stop();
+        }
+    }
+
+    [Fact]
+    public async Task RequestEndsWhenTheSimulatorHangsUpBeforeAnswering()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 3691);
+        listener.Start();
+        var peer = Task.Run(() =>
+        {
+            using var tcp = listener.AcceptTcpClient();
+            var writer = new StreamWriter(tcp.GetStream()) { AutoFlush = true };
+            writer.WriteLine("<status code=\"300\">bereit</status>");
+            new StreamReader(tcp.GetStream()).ReadLine();
+        });
+        try
+        {
+            using var connection = new STSPluginConnection("127.0.0.1");
+            connection.Connect();
+
+            var zugliste = Task.Run(() => connection.Zugliste());
+
+            Assert.Same(zugliste, await Task.WhenAny(zugliste, Task.Delay(5000)));
+            Assert.Null(await zugliste);
+        }
+        finally
+        {
+            listener.Stop();
+        }
+    }
+
+    [Fact]
     public void CommandBeforeConnectThrows()
     {
         using var connection = new STSPluginConnection("127.0.0.1");
