@@ -150,6 +150,7 @@ Module StartUp
     End Sub
 
     Private Sub Conn_ConvoyInfoUpdated(changed As List(Of ConvoyInfoPart)) Handles conn.OwnConvoyInfoUpdated
+        If cim Is Nothing Then Return ' the full info that ShowUserData fetches is still to come
         Dim fd As Double = Math.Round(cim.SCS_DamageFreight, 1)
         cim.RefreshData(changed)
         If cim.State <> ConvoyInfoDriveState.KeinAuftrag Then
@@ -206,10 +207,10 @@ Module StartUp
 
     Private Sub Conn_KickedFromServer(reason As String) Handles conn.KickedFromServer
         openNotification("Vom Server gekickt", reason)
-        If Not AppDomain.CurrentDomain.BaseDirectory.Contains("Debug") AndAlso Checking.UpdateAvailable(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "CyroVan"), "https://updates.example/Updates/CyroVan/Client/") Then
-            If My.Computer.FileSystem.FileExists(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "CyroVan", "Launcher.exe")) Then My.Computer.FileSystem.DeleteFile(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "CyroVan", "Launcher.exe"))
-            My.Computer.Network.DownloadFile("https://updates.example/Updates/CyroVan/Client/Launcher.exe", IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "CyroVan", "Launcher.exe"))
-            Process.Start(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "CyroVan", "Launcher.exe"), "https://updates.example/Updates/CyroVan/Client/")
+        If Not AppDomain.CurrentDomain.BaseDirectory.Contains("Debug") AndAlso Checking.UpdateAvailable(FilePath, UpdateURL) Then
+            If My.Computer.FileSystem.FileExists(IO.Path.Combine(FilePath, "Launcher.exe")) Then My.Computer.FileSystem.DeleteFile(IO.Path.Combine(FilePath, "Launcher.exe"))
+            My.Computer.Network.DownloadFile(UpdateURL & "Launcher.exe", IO.Path.Combine(FilePath, "Launcher.exe"))
+            Process.Start(IO.Path.Combine(FilePath, "Launcher.exe"), UpdateURL)
             End
         End If
     End Sub
@@ -228,6 +229,7 @@ Module StartUp
 
     Public Async Sub ConnecttoServer()
         If g15 IsNot Nothing Then g15.DrawCyroVan("Erstelle Verbindung ...")
+        If conn IsNot Nothing Then Await conn.ExitConnectionAsync()
         conn = New APIConnection(Settings.GetValue(Of String)("notificator.apikey", ""), Function() Threading.Tasks.Task.FromResult(InputBox("Bitte gebe dein OneTimePassword ein.")), Settings.GetValue(Of String)("server.ip", "client.server.example"), Settings.GetValue(Of Integer)("server.apiport", 45349))
         If g15 IsNot Nothing Then g15.DrawCyroVan("Verbinde zum Server ...")
         Await conn.ConnectAsync
@@ -235,8 +237,9 @@ Module StartUp
         Dim r = Await conn.Login
         If r = LoginKeyAnswer.KeyIsCurrentlyActive Then
             SetAPIKey()
+        ElseIf r = LoginKeyAnswer.Successful Then
+            ShowUserData()
         End If
-        ShowUserData()
     End Sub
     Public Async Sub ShowUserData()
         If g15 IsNot Nothing Then g15.DrawCyroVan("Rufe Daten ab ...")

@@ -7,7 +7,7 @@ Imports Speditions = ELROREX.CyroVan.API.Objects.Speditions
 Public Class APIConnectionTests
     Implements IDisposable
 
-    Private Shared ReadOnly dataFile As String = Path.Combine(Path.GetDirectoryName(GetType(APIConnectionTests).Assembly.Location), "data.json")
+    Friend Shared ReadOnly dataFile As String = Path.Combine(Path.GetDirectoryName(GetType(APIConnectionTests).Assembly.Location), "data.json")
     Private ReadOnly server As New CyroVanServer.Server(dataFile, 0)
 
     Public Sub New()

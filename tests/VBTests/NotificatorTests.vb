@@ -2,6 +2,9 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports ELROREX.CyroVan.API.Helpers
+Imports ELROREX.CyroVan.API.Objects.Live
+Imports ELROREX.CyroVan.API.Objects.Users
+Imports ELROREX.CyroVan.API.ServerCommunication.Answers
 Imports ELROREX.CyroVan.Notificator
 
 ''' <summary>The Notificator through StartUp. Its settings file is the user's own: kept and put back.</summary>
@@ -45,5 +48,44 @@ Public Class NotificatorTests
         StartUp.openNotification("Titel", "Text")
         Assert.Equal(forms + 1, Application.OpenForms.Count)
         trayIcon().Visible = False
+    End Sub
+
+    Private Shared Function Field(name As String) As FieldInfo
+        Return GetType(StartUp).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static)
+    End Function
+
+    <Fact>
+    Public Async Function UserDataIsAskedForOnlyAfterALogin() As Task
+        Dim server As New CyroVanServer.Server(APIConnectionTests.dataFile, 0)
+        server.Start()
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        StartUp.Settings = New JSONKeyValue("{}")
+        StartUp.Settings.SetValue("server.ip", "127.0.0.1")
+        StartUp.Settings.SetValue("server.apiport", server.Port)
+        Try
+            StartUp.Settings.SetValue("notificator.apikey", "no-such-key")
+            StartUp.ConnecttoServer()
+            Await Task.Delay(1000)
+            Assert.Null(Field("whoami").GetValue(Nothing))
+
+            StartUp.Settings.SetValue("notificator.apikey", "key-anna")
+            StartUp.ConnecttoServer()
+            For tries = 1 To 50
+                If Field("whoami").GetValue(Nothing) IsNot Nothing Then Exit For
+                Await Task.Delay(100)
+            Next
+            Assert.Equal("anna", CType(Field("whoami").GetValue(Nothing), Answer(Of WhoAmI)).Result.User.UserName)
+        Finally
+            CType(Field("_conn").GetValue(Nothing), APIConnection).ExitConnectionAsync().Wait()
+            server.Stop()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub ConvoyUpdateBeforeTheDriverInfoIsLeftToTheFullInfo()
+        Field("cim").SetValue(Nothing, Nothing)
+        GetType(StartUp).GetMethod("Conn_ConvoyInfoUpdated", BindingFlags.NonPublic Or BindingFlags.Static).
+            Invoke(Nothing, {New List(Of ConvoyInfoPart) From {New ConvoyInfoPart With {.Name = "SCS_DamageFreight", .Value = "3.5"}}})
+        Assert.Null(Field("cim").GetValue(Nothing))
     End Sub
 End Class
