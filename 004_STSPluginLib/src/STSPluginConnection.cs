@@ -30,7 +30,6 @@ namespace STSPluginLib
         {
             this.Host = host;
             this.DebugAction = debugAction;
-            this.ReadThread = new Thread(Read);
         }
 
         public STSStatus Connect()
@@ -81,7 +80,7 @@ namespace STSPluginLib
         {
             try
             {
-                this.ReadThread.Interrupt();
+                this.ReadThread?.Interrupt();
 
                 this.Client?.Close();
                 this.Connected = false;
