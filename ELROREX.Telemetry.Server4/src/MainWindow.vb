@@ -1,16 +1,10 @@
-Imports System.ComponentModel
 Imports Microsoft.Win32
 Imports System.Security.Cryptography
-Imports System.Security.Cryptography.X509Certificates
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Threading
-Imports System.Threading.Thread
-Imports System.Threading.ThreadPool
 Imports System.Runtime.InteropServices
 Imports System.Net.NetworkInformation
-Imports System.Reflection
 
 Public Class MainWindow
     ''' <summary>
@@ -25,7 +19,7 @@ Public Class MainWindow
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub MainWindow_Load(sender As Object, e As EventArgs) Handles Me.Load
 
 
         If Not RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then
@@ -66,10 +60,10 @@ Public Class MainWindow
 
         For Each entry In dict
             Dim IP$ = ""
-            For Each parts In entry.Key.Split(New [Char]() {"."c})
+            For Each parts In entry.Key.Split("."c)
                 IP = IP & If(IP = "", "", ".") & If(parts.Length = 1, " " & parts & " ", If(parts.Length = 2, " " & parts, parts))
             Next
-            LV_IPs.Items.Add(New ListViewItem With {.Text = IP & ":" & 25552, .ToolTipText = entry.Value})
+            LV_IPs.Items.Add(New ListViewItem With {.Text = IP & ":" & Server.Port, .ToolTipText = entry.Value})
         Next
 
         SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
@@ -100,9 +94,7 @@ Public Class MainWindow
                 If GB_SCS.ForeColor <> Color.DarkRed Then GB_SCS.ForeColor = Color.DarkRed
                 If GB_SCS.Text <> "SCS (ETS2/ATS)" Then GB_SCS.Text = "SCS (ETS2/ATS)"
                 If LBL_scs_status.Text <> My.Resources.State_NotInstalled Then LBL_scs_status.Text = My.Resources.State_NotInstalled
-            ElseIf Process.
-                GetProcessesByName("eurotrucks2").
-                Count > 0 Then
+            ElseIf Process.GetProcessesByName("eurotrucks2").Count > 0 Then
                 If GB_SCS.Text <> "SCS (ETS2)" Then GB_SCS.Text = "SCS (ETS2)"
                 If Server.ConnectedETS Then
                     If LBL_scs_status.Text <> My.Resources.State_Connected Then LBL_scs_status.Text = My.Resources.State_Connected
@@ -111,9 +103,7 @@ Public Class MainWindow
                     If LBL_scs_status.Text <> My.Resources.State_Connected_NoGame Then LBL_scs_status.Text = My.Resources.State_Connected_NoGame
                     If GB_SCS.ForeColor <> Color.DarkOrange Then GB_SCS.ForeColor = Color.DarkOrange
                 End If
-            ElseIf Process.
-                GetProcessesByName("amtrucks").
-                Count > 0 Then
+            ElseIf Process.GetProcessesByName("amtrucks").Count > 0 Then
                 If GB_SCS.Text <> "SCS (ATS)" Then GB_SCS.Text = "SCS (ATS)"
 
                 If Server.ConnectedETS Then
@@ -143,9 +133,9 @@ Public Class MainWindow
                 If My.Settings.LastOMSIPath = "" Then
                     Log.Info("OMSI-Plugin not installed")
                 Else
-                    Dim a$ = Hash_generator(HashType.MD5, My.Application.OMSIPathOPL)
-                    Dim b$ = Hash_generator(HashType.MD5, Path.Combine(My.Settings.LastOMSIPath, "plugins", "omsi2-plugin.opl"))
-                    OMSIPluginVersionUpToDate = a = b
+                    Dim shippedHash$ = Hash_generator(HashType.MD5, My.Application.OMSIPathOPL)
+                    Dim installedHash$ = Hash_generator(HashType.MD5, Path.Combine(My.Settings.LastOMSIPath, "plugins", "omsi2-plugin.opl"))
+                    OMSIPluginVersionUpToDate = shippedHash = installedHash
                     Log.Info("OMSI-Plugin is " & If(OMSIPluginVersionUpToDate, "", "not") & " up to date.")
                     If Not OMSIPluginVersionUpToDate Then
                         MsgBox(My.Resources.OMSI_PluginOutdated_MsgBox, MsgBoxStyle.ApplicationModal, "ELROREX TelemetryServer")
@@ -156,9 +146,7 @@ Public Class MainWindow
             If Not OMSIPluginVersionUpToDate Then
                 If GB_OMSI.ForeColor <> Color.DarkRed Then GB_OMSI.ForeColor = Color.DarkRed
                 If LBL_omsi_state.Text <> My.Resources.OMSI_PluginOutdated Then LBL_omsi_state.Text = My.Resources.OMSI_PluginOutdated
-            ElseIf Process.
-                GetProcessesByName("Omsi").
-                Count > 0 Then
+            ElseIf Process.GetProcessesByName("Omsi").Count > 0 Then
                 If Server.ConnectedOMSI Then
                     If LBL_omsi_state.Text <> My.Resources.State_Connected Then LBL_omsi_state.Text = My.Resources.State_Connected
                     If GB_OMSI.ForeColor <> Color.Lime Then GB_OMSI.ForeColor = Color.Lime
@@ -185,9 +173,7 @@ Public Class MainWindow
     Private Sub CheckMSFSState()
         Try
             GB_MSFS.Text = "MSFS"
-            If Process.
-                GetProcessesByName("FlightSimulator").
-                Count > 0 Then
+            If Process.GetProcessesByName("FlightSimulator").Count > 0 Then
 
                 If Server.ConnectedFS Then
                     If LBL_MSFS_state.Text <> My.Resources.State_Connected Then LBL_MSFS_state.Text = My.Resources.State_Connected
@@ -207,7 +193,7 @@ Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub Form1_Closing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub MainWindow_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If e.CloseReason = CloseReason.WindowsShutDown Then Return
         Log.Info("Minimize to Tray")
         Me.Visible = False
@@ -290,7 +276,7 @@ Public Class MainWindow
 
     Private Sub LV_IPs_Click(sender As Object, e As EventArgs) Handles LV_IPs.Click
         If LV_IPs.SelectedItems.Count Then
-            Process.Start(New ProcessStartInfo With {.FileName = $"http://{LV_IPs.SelectedItems.Item(0).Text.ToString.Replace(" ", "")}", .UseShellExecute = True})
+            Process.Start(New ProcessStartInfo With {.FileName = $"http://{LV_IPs.SelectedItems.Item(0).Text.Replace(" ", "")}", .UseShellExecute = True})
             LV_IPs.SelectedItems.Clear()
         End If
     End Sub
