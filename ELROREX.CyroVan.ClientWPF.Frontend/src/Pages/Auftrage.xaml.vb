@@ -9,7 +9,6 @@ Imports ELROREX.CyroVan.ClientWPF.Frontend.Flyouts
 Imports MahApps.Metro.Controls.Dialogs
 Imports Microsoft.Win32
 Imports NLog
-Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
@@ -75,8 +74,8 @@ Public Class Auftrage : Implements IPage
                                      End Function).OrderByDescending(Function(obj) obj.IsDeductable).ThenByDescending(Function(obj) obj.ID).ToList
 
         'Refresh List
-        Dim tolist As ListBoxItem = Nothing
-        Dim tolistLast As ListBoxItem = Nothing
+        Dim deductableItem As ListBoxItem = Nothing
+        Dim lastSelectedItem As ListBoxItem = Nothing
         For Each t In toshow
             Dim l As New ListBoxItem
             Select Case t.State
@@ -104,10 +103,10 @@ Public Class Auftrage : Implements IPage
 
 
             If t.IsDeductable Then
-                tolist = l
+                deductableItem = l
             End If
             If LastSelectedTaskID = t.ID Then
-                tolistLast = l
+                lastSelectedItem = l
             End If
 
             l.Foreground = New SolidColorBrush(Colors.White)
@@ -117,7 +116,7 @@ Public Class Auftrage : Implements IPage
         ' Selection priority after a refresh: the previously selected task, then the last
         ' deductable row in list order, then the first row. Deductable rows are sorted first, so
         ' that is the deductable task with the lowest ID.
-        If tolist Is Nothing AndAlso tolistLast Is Nothing Then
+        If deductableItem Is Nothing AndAlso lastSelectedItem Is Nothing Then
             ' Keeps a failed selection of the first row from aborting the refresh.
             Try
                 lb_tasks.SelectedIndex = 0
@@ -125,10 +124,10 @@ Public Class Auftrage : Implements IPage
                 Log.Error(ex, "Error selecting first Task")
             End Try
 
-        ElseIf Not tolistLast Is Nothing Then
-            lb_tasks.SelectedItem = tolistLast
+        ElseIf Not lastSelectedItem Is Nothing Then
+            lb_tasks.SelectedItem = lastSelectedItem
         Else
-            lb_tasks.SelectedItem = tolist
+            lb_tasks.SelectedItem = deductableItem
         End If
     End Sub
 
@@ -174,7 +173,7 @@ Public Class Auftrage : Implements IPage
         ' staying highlighted.
         lb_legende.SelectedItem = Nothing
     End Sub
-    Private Sub CB_legend_admin_Checked(sender As Object, e As RoutedEventArgs) Handles CB_legend_admin.Checked, CB_legend_admin.Unchecked, CB_legend_fail.Checked, CB_legend_fail.Unchecked, CB_legend_cancelled.Checked, CB_legend_cancelled.Unchecked, CB_legend_done.Checked, CB_legend_done.Unchecked, CB_legend_indrive.Checked, CB_legend_indrive.Unchecked, CB_legend_paused.Checked, CB_legend_paused.Unchecked, CB_legend_settled.Checked, CB_legend_settled.Unchecked
+    Private Sub CB_legend_CheckedChanged(sender As Object, e As RoutedEventArgs) Handles CB_legend_admin.Checked, CB_legend_admin.Unchecked, CB_legend_fail.Checked, CB_legend_fail.Unchecked, CB_legend_cancelled.Checked, CB_legend_cancelled.Unchecked, CB_legend_done.Checked, CB_legend_done.Unchecked, CB_legend_indrive.Checked, CB_legend_indrive.Unchecked, CB_legend_paused.Checked, CB_legend_paused.Unchecked, CB_legend_settled.Checked, CB_legend_settled.Unchecked
         ' ptA is Nothing until the first load finishes, so legend changes before that are ignored.
         If ptA IsNot Nothing Then Me.Dispatcher.Invoke(Sub() RefreshPartialTasks(ptA.Result))
     End Sub
@@ -193,7 +192,7 @@ Public Class Auftrage : Implements IPage
             CMD_csvexport.ToolTip = Nothing
         Else
             CMD_csvexport.IsEnabled = False
-            CMD_csvexport.ToolTip = ELROREX.CyroVan.API.Helpers.Funktionen.GetLocale("general.plusneeded")
+            CMD_csvexport.ToolTip = Funktionen.GetLocale("general.plusneeded")
         End If
         ' Usernames load alongside the tasks. LoadData does not wait for them.
         LoadUsers().GetAwaiter()
@@ -202,8 +201,7 @@ Public Class Auftrage : Implements IPage
     End Function
 
     Private Async Function LoadUsers() As System.Threading.Tasks.Task
-        Dim ansT = par.Conn.GetUserNames(False, False)
-        Dim ans = Await ansT
+        Dim ans = Await par.Conn.GetUserNames(False, False)
         Me.Dispatcher.Invoke(Sub() RefreshUserNames(ans.Result))
     End Function
 
@@ -251,10 +249,10 @@ Public Class Auftrage : Implements IPage
         loading = False
     End Function
 
-    Private Async Sub Button_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refresh.Click
+    Private Async Sub CMD_refresh_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refresh.Click
         Await LoadTasks()
     End Sub
-    Private Async Sub DTP_start_LostFocus(sender As Object, e As RoutedEventArgs) Handles DTP_start.SelectedDateChanged, DTP_start.SelectedTimeChanged, DTP_end.SelectedDateChanged, DTP_end.SelectedTimeChanged, CMB_username.TextInput
+    Private Async Sub Filter_Changed(sender As Object, e As RoutedEventArgs) Handles DTP_start.SelectedDateChanged, DTP_start.SelectedTimeChanged, DTP_end.SelectedDateChanged, DTP_end.SelectedTimeChanged, CMB_username.TextInput
         ' Reloads only when the combo text is one of the listed names. With no names loaded, date
         ' changes do not reload through this handler.
         If Me.CMB_username.Items.Contains(Me.CMB_username.Text) Then
@@ -275,12 +273,12 @@ Public Class Auftrage : Implements IPage
         Await Funktionen.RunAndDisable(CMD_csvexport, Async Function()
                                                           Try
                                                               Dim d As New SaveFileDialog
-                                                              d.Title = ELROREX.CyroVan.API.Helpers.Funktionen.GetLocale("msgbox.ask.csvexport")
+                                                              d.Title = Funktionen.GetLocale("msgbox.ask.csvexport")
                                                               d.Filter = "CSV-Datei|*.csv|JSON-Datei|*.json"
                                                               If d.ShowDialog Then
-                                                                  par.UpdateProcess(True, ELROREX.CyroVan.API.Helpers.Funktionen.GetLocale("tasks.csv.serveronit"))
+                                                                  par.UpdateProcess(True, Funktionen.GetLocale("tasks.csv.serveronit"))
                                                                   Dim a = Await par.Conn.GetTasksAll()
-                                                                  par.UpdateProcess(True, ELROREX.CyroVan.API.Helpers.Funktionen.GetLocale("tasks.csv.clientonit"))
+                                                                  par.UpdateProcess(True, Funktionen.GetLocale("tasks.csv.clientonit"))
                                                                   ' The format follows the file name ending, not the
                                                                   ' chosen filter. Any name not ending in "json" is
                                                                   ' written as CSV.
@@ -307,7 +305,7 @@ Public Class Auftrage : Implements IPage
                                                               End If
                                                           Catch ex As Exception
                                                               Log.Error(ex, "Error exporting CSV")
-                                                              Funktionen.AddMsgBox(par, ex?.ToString, Colors.Red, Nothing, MsgBoxStyle.OkOnly, 5, False)
+                                                              Funktionen.AddMsgBox(par, ex.ToString, Colors.Red, Nothing, MsgBoxStyle.OkOnly, 5, False)
                                                           End Try
                                                       End Function)
 
@@ -342,7 +340,7 @@ Public Class Auftrage : Implements IPage
     Dim isScreeninUpload As Boolean = False
 
 
-    Private Async Sub CMD_fail_task_Click(t As Task, reason As String) Handles taskView.TaskRejected
+    Private Async Sub taskView_TaskRejected(t As Task, reason As String) Handles taskView.TaskRejected
         Try
             Dim a = Await par.Conn.CheckTaskFail(t.ID, reason)
             If a.State = GenericState.Successful Then
@@ -358,7 +356,7 @@ Public Class Auftrage : Implements IPage
             par.tvm.ShowError(Funktionen.GetLocale("deduct.failtaskfail"), Nothing)
         End Try
     End Sub
-    Private Async Sub CMD_check_task_Click(t As Task) Handles taskView.TaskAccepted
+    Private Async Sub taskView_TaskAccepted(t As Task) Handles taskView.TaskAccepted
         Try
             Dim a = Await par.Conn.CheckTaskOK(t.ID)
             If a.State = GenericState.Successful Then
@@ -392,8 +390,7 @@ Public Class Auftrage : Implements IPage
                                                          ' Remembered so a refresh can select the same task
                                                          ' again.
                                                          LastSelectedTaskID = id
-                                                         Dim ansT = par.Conn.GetTaskDetails(id)
-                                                         Dim ans = Await ansT
+                                                         Dim ans = Await par.Conn.GetTaskDetails(id)
                                                          Me.Dispatcher.Invoke(Sub() HandleTaskDetails(ans.Result))
 
                                                      Catch ex As Exception

@@ -1,9 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
-Imports System.Windows.Controls.Primitives
 Imports System.Windows.Threading
-Imports MahApps.Metro.Controls
 Imports System.IO.Compression
 Imports ELROREX.CyroVan.API.Objects.FS19
 Imports NLog
@@ -42,7 +40,7 @@ Namespace Pages
             Return Await Task.FromResult(True)
         End Function
 
-        Private Async Sub CMD_refreh_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refreh.Click
+        Private Async Sub CMD_refresh_Click(sender As Object, e As RoutedEventArgs) Handles CMD_refresh.Click
             Try
                 Await RefreshServerAPI()
             Catch ex As Exception
@@ -78,8 +76,8 @@ Namespace Pages
                     End Using
                 End Using
 
-                Using handler2 As New HttpClientHandler() With {.CookieContainer = cookieJar, .AllowAutoRedirect = False}
-                    Using client = New HttpClient(handler2) With {.BaseAddress = baseAddress}
+                Using handler As New HttpClientHandler() With {.CookieContainer = cookieJar, .AllowAutoRedirect = False}
+                    Using client = New HttpClient(handler) With {.BaseAddress = baseAddress}
                         ' The login form is only present when there is no valid session, so the
                         ' POST is skipped if the cookie is already accepted.
                         If coninfo.Contains("name=""login""") Then
@@ -104,8 +102,8 @@ Namespace Pages
                     End Using
                 End Using
 
-                Using handler3 As New HttpClientHandler() With {.CookieContainer = cookieJar, .AllowAutoRedirect = False}
-                    Using client = New HttpClient(handler3) With {.BaseAddress = baseAddress}
+                Using handler As New HttpClientHandler() With {.CookieContainer = cookieJar, .AllowAutoRedirect = False}
+                    Using client = New HttpClient(handler) With {.BaseAddress = baseAddress}
                         ' The savegame number is appended directly, e.g. 1 gives "/savegame1".
                         Dim result = Await client.GetAsync("/savegame" & NUD_savegame.Value)
                         ' The earlier extraction is removed first so files from a previous
@@ -153,11 +151,11 @@ Namespace Pages
 
             If TXT_serverip.Text = "" OrElse TXT_apicode.Text = "" Then Return
 
-            Using client2 As New WebClient
+            Using client As New WebClient
 
 
-                Dim json As String = Await client2.DownloadStringTaskAsync(TXT_serverip.Text.TrimEnd("/"c) & "/feed/dedicated-server-stats.xml?code=" & TXT_apicode.Text)
-                Controller.ReadServerXML(json)
+                Dim xml As String = Await client.DownloadStringTaskAsync(TXT_serverip.Text.TrimEnd("/"c) & "/feed/dedicated-server-stats.xml?code=" & TXT_apicode.Text)
+                Controller.ReadServerXML(xml)
                 MsgBox(Controller.Slots.Count)
             End Using
         End Function

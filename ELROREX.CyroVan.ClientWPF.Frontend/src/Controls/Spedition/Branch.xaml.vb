@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports System.Windows.Controls.Primitives
 Imports ELROREX.CyroVan.API.Objects.Speditions
 
 Namespace Controls.Spedition
@@ -140,11 +139,11 @@ Public Class Branch
     ''' Kauft einen LKW
     ''' </summary>
     Private Sub CMD_buy_truck_Click(sender As Object, e As RoutedEventArgs) Handles CMD_buy_truck.Click
-        Dim username As API.Objects.Users.UserLiteInfo = CMB_user.SelectedItem
+        Dim user As API.Objects.Users.UserLiteInfo = CMB_user.SelectedItem
         If CMB_type.Items.Contains(CMB_type.SelectedItem) And
                 TXT_licenseplate.Text.Length > 0 And
                 CMB_user.Items.Contains(CMB_user.SelectedItem) Then
-            RunAndDisable(CMD_buy_truck, Sub() RaiseEvent BuyTruck(Me.bi, CMB_type.SelectedItem, TXT_licenseplate.Text, If(username Is Nothing, "", username.UserName)))
+            RunAndDisable(CMD_buy_truck, Sub() RaiseEvent BuyTruck(Me.bi, CMB_type.SelectedItem, TXT_licenseplate.Text, If(user Is Nothing, "", user.UserName)))
         End If
     End Sub
 
