@@ -123,7 +123,7 @@ namespace STSPluginLib
         /// <summary>
         /// 100 = anlageninfo
         /// 
-        /// Dad Kommando dient dazu Informationen über die Anlage abzufragen.
+        /// Das Kommando dient dazu Informationen über die Anlage abzufragen.
         /// </summary>
         /// <returns></returns>
         public STSAnlageninfoResponse Anlageninfo()

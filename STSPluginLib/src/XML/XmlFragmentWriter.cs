@@ -18,9 +18,9 @@ namespace STSPluginLib.XML
 
         public XmlFragmentWriter(TextWriter w) : base(w) { }
 
-        public XmlFragmentWriter(System.IO.Stream w, Encoding encoding) : base(w, encoding) { }
+        public XmlFragmentWriter(Stream w, Encoding encoding) : base(w, encoding) { }
 
-        public XmlFragmentWriter(string filename, Encoding encoding) : base(new FileStream(filename, System.IO.FileMode.Create, FileAccess.Write, FileShare.None), encoding) { }
+        public XmlFragmentWriter(string filename, Encoding encoding) : base(new FileStream(filename, FileMode.Create, FileAccess.Write, FileShare.None), encoding) { }
 
         public override void WriteStartAttribute(string prefix, string localName, string ns)
         {

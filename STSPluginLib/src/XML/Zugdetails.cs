@@ -62,9 +62,9 @@ namespace STSPluginLib.XML
 
         public override bool Equals(object obj)
         {
-            if (obj is STSZugdetailsResponse sTSZugdetailsResponse)
+            if (obj is STSZugdetailsResponse o)
             {
-                return sTSZugdetailsResponse.ZID == this.ZID;
+                return o.ZID == this.ZID;
             }
             return false;
         }
