@@ -245,7 +245,7 @@ Module StartUp
         If g15 IsNot Nothing Then g15.DrawCyroVan("Rufe Daten ab ...")
         actTask = (Await conn.GetActiveUserTasks).Result
         whoami = Await conn.GetWhoAmI
-        cim = New DriverInfo((Await (conn.GetFullConvInfo)).Result)
+        cim = New DriverInfo((Await conn.GetFullConvInfo).Result)
         If g15 IsNot Nothing Then
             g15.Clear()
             g15.DrawUserNameAndTime(whoami.Result)
