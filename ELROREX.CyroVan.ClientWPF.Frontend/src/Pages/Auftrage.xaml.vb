@@ -6,7 +6,6 @@ Imports ELROREX.CyroVan.API.Objects.Speditions
 Imports ELROREX.CyroVan.API.ServerCommunication.Answers
 Imports ELROREX.CyroVan.ClientWPF.Frontend.Controls.Spedition
 Imports ELROREX.CyroVan.ClientWPF.Frontend.Flyouts
-Imports MahApps.Metro.Controls.Dialogs
 Imports Microsoft.Win32
 Imports NLog
 Imports System.Windows
